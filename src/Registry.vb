@@ -25,7 +25,7 @@ Public Class Registry
     ''' </summary>
     Declare Function RegEnumKeyExW Lib "Coredll.dll" _
     (ByVal hKey As Integer, ByVal dwIndex As Integer, _
-    ByRef lpName As String, ByRef lpcbName As Integer, ByVal lpReserved As Integer, _
+    ByVal lpName As String, ByRef lpcbName As Integer, ByVal lpReserved As Integer, _
     ByVal lpClass As String, ByRef lpcbClass As Integer, ByRef lpftLastWriteTime As IntPtr) As Integer
 
     Private Declare Function RegEnumValueW Lib "coredll.dll" (ByVal hKey As Integer, ByVal dwIndex As Integer, ByVal lpValueName As String, ByVal lpcbValueName As Integer, ByVal lpReserved As Integer, ByVal lpType As Integer, ByVal lpData As String, ByVal lpcbData As Integer) As Integer
@@ -113,7 +113,7 @@ Public Class Registry
 
         If hKeyResult <= 0 Then
         Else
-            Dim lDeleteReturnCode As Boolean = RegDeleteValue(hKeyResult, ValueName)
+            Dim lDeleteReturnCode As Boolean = (RegDeleteValue(hKeyResult, ValueName) = 0)
             CloseKey(hKeyResult)
             Return lDeleteReturnCode
         End If
@@ -164,7 +164,7 @@ Public Class Registry
 
     ''' <summary>
     ''' The key is opened and closed around a single read. The array comes from QueryValueBinary
-    ''' with its extra trailing byte.
+    ''' and holds exactly the stored bytes.
     ''' </summary>
     Public Shared Function GetBinary(ByVal RootKey As RootKey, ByVal SubKey As String, ByVal ValueName As String) As Byte()
         ' Open the key at the ROOT specified.
@@ -191,7 +191,7 @@ Public Class Registry
         Dim bResult As Boolean
         Dim disposition As KeyDisposition = KeyDisposition.REG_CREATED_NEW_KEY
 
-        hKeyResult = CreateKey(RootKey, SubKey, Nothing, disposition)
+        hKeyResult = CreateKey(RootKey, SubKey, "", disposition)
         If (hKeyResult = 0) Then
             bResult = False
         Else
@@ -209,17 +209,20 @@ Public Class Registry
         Dim hKeyResult As Integer ' Handle to opened key
         Dim retlen As Integer ' Length of data retrieved
         Dim reserved As Integer = 0 ' Reserved integer
-        Dim nulstr As String = Nothing ' Empty string
+        Dim nulstr As String = "" ' Empty string
         Dim notused As IntPtr ' Unused pointer
         Dim name As String = Space(255)
 
         ' Open key
         hKeyResult = OpenKey(RootKey, SubKey)
 
-        Index = 1
-
+        retlen = Len(name)
         retval = RegEnumKeyExW(hKeyResult, Index, name, retlen, 0, nulstr, reserved, notused)
+        CloseKey(hKeyResult)
 
+        ' ERROR_NO_MORE_ITEMS past the last subkey, or any other error: no name
+        If retval <> 0 Then Return Nothing
+        Return Left(name, retlen)
     End Function
 #End Region
 
@@ -341,13 +344,12 @@ Public Class Registry
         Dim lDataLen As Integer = 0
 
 
-        ' If the value is missing, lDataLen and lValueType stay 0. The buffer is then one byte
-        ' long and Nothing is returned.
+        ' If the value is missing, lDataLen and lValueType stay 0. The buffer is then empty
+        ' and Nothing is returned.
         RegQueryValueExW(hKey, ValueName, 0, lValueType, baValueBytes, lDataLen)
 
-        ' The array returned has one byte more than the stored data. A 10-byte value comes back as
-        ' 11 bytes, with the last one zero.
-        ReDim baValueBytes(lDataLen)
+        ' ReDim x(n) gives n + 1 elements, so the array holds exactly the stored bytes.
+        ReDim baValueBytes(lDataLen - 1)
 
         RegQueryValueExW(hKey, ValueName, 0, lValueType, baValueBytes, lDataLen)
 

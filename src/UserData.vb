@@ -21,7 +21,7 @@ Partial Public Class UserData
 
     End Function
 
-    Public Shared AppPath As String = Path.GetDirectoryName(Reflection.Assembly.GetExecutingAssembly.GetName.CodeBase.ToString)
+    Public Shared AppPath As String = Path.GetDirectoryName(New Uri(Reflection.Assembly.GetExecutingAssembly.GetName.CodeBase).LocalPath)
     Public Shared PS_AppPath As String = AppPath & "\PSRun.exe"
     Public Structure SettingsType
         Dim Enabled As Boolean
