@@ -194,12 +194,12 @@ int RegEnumKeyExW(int hKey, int dwIndex, char *lpName, int *lpcbName, int lpRese
     if (!key_path(hKey, NULL, path)) return ERROR_INVALID_HANDLE;
     k = strlen(path);
     for (int i = 0; i < count; i++) {
-        const char *name = lines[i] + k + 1;
-        if (strncasecmp(lines[i], path, k) || lines[i][k] != '\\' || strpbrk(name, "\\\t") || dwIndex-- > 0)
+        const char *line = lines[i];
+        if (strncasecmp(line, path, k) || line[k] != '\\' || strpbrk(line + k + 1, "\\\t") || dwIndex-- > 0)
             continue;
-        if ((int)strlen(name) >= *lpcbName) return ERROR_MORE_DATA;
-        strcpy(lpName, name);
-        *lpcbName = strlen(name);
+        if ((int)strlen(line + k + 1) >= *lpcbName) return ERROR_MORE_DATA;
+        strcpy(lpName, line + k + 1);
+        *lpcbName = strlen(lpName);
         return 0;
     }
     return ERROR_NO_MORE_ITEMS;
