@@ -6,7 +6,7 @@ Public Class Registry
     (ByVal hKey As Integer, ByVal lpSubKey As String, ByVal ulOptions As Integer, ByVal samDesired As Integer, ByRef phkResult As Integer) As Integer
 
     Private Declare Function RegCreateKeyExW Lib "Coredll.dll" _
-    (ByVal hKey As Integer, ByVal lpSubKey As String, ByVal lpReserved As Integer, ByVal lpClass As String, ByVal dwOptions As Integer, ByVal samDesired As Integer, ByRef lpSecurityAttributes As Integer, ByRef phkResult As Integer, ByRef lpdwDisposition As Integer) As Integer
+    (ByVal hKey As Integer, ByVal lpSubKey As String, ByVal lpReserved As Integer, <Runtime.InteropServices.MarshalAs(Runtime.InteropServices.UnmanagedType.LPStr)> ByVal lpClass As String, ByVal dwOptions As Integer, ByVal samDesired As Integer, ByRef lpSecurityAttributes As Integer, ByRef phkResult As Integer, ByRef lpdwDisposition As Integer) As Integer
 
     Private Declare Function RegQueryValueExW Lib "Coredll.dll" _
     (ByVal hKey As Integer, ByVal lpValueName As String, ByVal lpReserved As Integer, ByRef lpType As Integer, ByVal lpData() As Byte, ByRef lpcbData As Integer) As Integer
@@ -26,7 +26,7 @@ Public Class Registry
     Declare Function RegEnumKeyExW Lib "Coredll.dll" _
     (ByVal hKey As Integer, ByVal dwIndex As Integer, _
     ByVal lpName As String, ByRef lpcbName As Integer, ByVal lpReserved As Integer, _
-    ByVal lpClass As String, ByRef lpcbClass As Integer, ByRef lpftLastWriteTime As IntPtr) As Integer
+    <Runtime.InteropServices.MarshalAs(Runtime.InteropServices.UnmanagedType.LPStr)> ByVal lpClass As String, ByRef lpcbClass As Integer, ByRef lpftLastWriteTime As IntPtr) As Integer
 
     Private Declare Function RegEnumValueW Lib "coredll.dll" (ByVal hKey As Integer, ByVal dwIndex As Integer, ByVal lpValueName As String, ByVal lpcbValueName As Integer, ByVal lpReserved As Integer, ByVal lpType As Integer, ByVal lpData As String, ByVal lpcbData As Integer) As Integer
 #End Region
@@ -191,7 +191,7 @@ Public Class Registry
         Dim bResult As Boolean
         Dim disposition As KeyDisposition = KeyDisposition.REG_CREATED_NEW_KEY
 
-        hKeyResult = CreateKey(RootKey, SubKey, "", disposition)
+        hKeyResult = CreateKey(RootKey, SubKey, Nothing, disposition)
         If (hKeyResult = 0) Then
             bResult = False
         Else
@@ -209,7 +209,7 @@ Public Class Registry
         Dim hKeyResult As Integer ' Handle to opened key
         Dim retlen As Integer ' Length of data retrieved
         Dim reserved As Integer = 0 ' Reserved integer
-        Dim nulstr As String = "" ' Empty string
+        Dim nulstr As String = Nothing ' Empty string
         Dim notused As IntPtr ' Unused pointer
         Dim name As String = Space(255)
 
