@@ -17,6 +17,7 @@
 #define ERROR_NO_MORE_ITEMS 259
 #define MAX_LINES 4096
 #define MAX_HANDLES 256
+#define PATH_SIZE 1024
 
 static char *lines[MAX_LINES];
 static int count;
@@ -81,7 +82,7 @@ static int key_path(int hKey, const char *sub, char *path)
     if (hKey >= (int)0x80000000 && hKey <= (int)0x80000003) sprintf(path, "%d", hKey);
     else if (hKey > 0 && hKey <= MAX_HANDLES && handles[hKey - 1]) strcpy(path, handles[hKey - 1]);
     else return 0;
-    if (sub && *sub) snprintf(path + strlen(path), 1024 - strlen(path), "\\%s", sub);
+    if (sub && *sub) snprintf(path + strlen(path), PATH_SIZE - strlen(path), "\\%s", sub);
     return 1;
 }
 
@@ -109,7 +110,7 @@ static void add_key(char *path)
 
 int RegOpenKeyExW(int hKey, const char *lpSubKey, int ulOptions, int samDesired, int *phkResult)
 {
-    char path[1024];
+    char path[PATH_SIZE];
     load(registry_file());
     if (!key_path(hKey, lpSubKey, path)) return ERROR_INVALID_HANDLE;
     if (find(path, NULL) < 0) return ERROR_FILE_NOT_FOUND;
@@ -119,7 +120,7 @@ int RegOpenKeyExW(int hKey, const char *lpSubKey, int ulOptions, int samDesired,
 int RegCreateKeyExW(int hKey, const char *lpSubKey, int lpReserved, const char *lpClass, int dwOptions,
                     int samDesired, int *lpSecurityAttributes, int *phkResult, int *lpdwDisposition)
 {
-    char path[1024];
+    char path[PATH_SIZE];
     load(registry_file());
     if (!key_path(hKey, lpSubKey, path)) return ERROR_INVALID_HANDLE;
     *lpdwDisposition = find(path, NULL) < 0 ? 1 : 2; /* REG_CREATED_NEW_KEY : REG_OPENED_EXISTING_KEY */
@@ -130,7 +131,7 @@ int RegCreateKeyExW(int hKey, const char *lpSubKey, int lpReserved, const char *
 
 int RegQueryValueExW(int hKey, const char *lpValueName, int lpReserved, int *lpType, unsigned char *lpData, int *lpcbData)
 {
-    char path[1024];
+    char path[PATH_SIZE];
     int i, size;
     const char *type, *hex;
     load(registry_file());
@@ -151,7 +152,7 @@ int RegQueryValueExW(int hKey, const char *lpValueName, int lpReserved, int *lpT
 
 int RegSetValueExW(int hKey, const char *lpValueName, int lpReserved, int dwType, const unsigned char *lpData, int cbData)
 {
-    char path[1024], *line;
+    char path[PATH_SIZE], *line;
     int i, n;
     load(registry_file());
     if (!key_path(hKey, NULL, path)) return ERROR_INVALID_HANDLE;
@@ -166,7 +167,7 @@ int RegSetValueExW(int hKey, const char *lpValueName, int lpReserved, int dwType
 
 int RegDeleteValue(int hKey, const char *lpValueName)
 {
-    char path[1024];
+    char path[PATH_SIZE];
     int i;
     load(registry_file());
     if (!key_path(hKey, NULL, path)) return ERROR_INVALID_HANDLE;
@@ -188,7 +189,7 @@ int RegCloseKey(int hKey)
 int RegEnumKeyExW(int hKey, int dwIndex, char *lpName, int *lpcbName, int lpReserved, char *lpClass,
                   int *lpcbClass, void *lpftLastWriteTime)
 {
-    char path[1024];
+    char path[PATH_SIZE];
     size_t k;
     load(registry_file());
     if (!key_path(hKey, NULL, path)) return ERROR_INVALID_HANDLE;
