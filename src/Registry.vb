@@ -383,7 +383,7 @@ Public Class Registry
         ' REG_EXPAND_SZ is returned as stored. Nothing in it is expanded.
         If lValueType = REG_SZ Or lValueType = REG_EXPAND_SZ Then
             ' This works for strings
-            strResult = System.Text.Encoding.Unicode.GetString(baValueBytes, 0, lDataLen)
+            strResult = System.Text.Encoding.Unicode.GetString(baValueBytes, 0, lDataLen).TrimEnd(ChrW(0))
         Else
             ' All else fails, this function fails!
             strResult = ""
@@ -419,6 +419,7 @@ Public Class Registry
             End If
         Catch Exp As Exception
             MsgBox("Exception setting value: " & Exp.Message)
+            Return False
         End Try
         SetValueInteger = True
 
@@ -434,7 +435,7 @@ Public Class Registry
         Dim lResult As Integer
         ' Convert a string to bytes
         ReDim baData(System.Text.Encoding.Unicode.GetByteCount(Value) + 1)
-        baData = System.Text.Encoding.Unicode.GetBytes(Value)
+        System.Text.Encoding.Unicode.GetBytes(Value, 0, Len(Value), baData, 0)
 
         baData(baData.GetUpperBound(0)) = 0
 
@@ -449,6 +450,7 @@ Public Class Registry
             End If
         Catch Exp As Exception
             MsgBox("Exception setting value: " & Exp.Message)
+            Return False
         End Try
         SetValueString = True
 
@@ -471,6 +473,7 @@ Public Class Registry
             End If
         Catch Exp As Exception
             MsgBox("Exception setting value: " & Exp.Message)
+            Return False
         End Try
         SetValueBinary = True
 

@@ -5,6 +5,11 @@ Public Class RunAppAt
 
     End Function
 
+    <Runtime.InteropServices.DllImport("coredll.dll")> _
+    Private Shared Function CeRunAppAtTime(ByVal AppName As String, ByVal ExecTime As IntPtr) As Boolean
+
+    End Function
+
     ''' <summary>
     ''' Field order and the 16-bit widths must stay as they are, because the structure is passed by
     ''' reference to the native call and its layout is read field by field.
@@ -43,7 +48,6 @@ Public Class RunAppAt
     End Function
 
     Public Shared Function RunAppCancel(ByVal AppPath As String)
-        Dim MyTime As SYSTEMTIME
-        CeRunAppAtTime(AppPath, MyTime)
+        Return CeRunAppAtTime(AppPath, IntPtr.Zero)
     End Function
 End Class

@@ -206,7 +206,7 @@ int RegEnumKeyExW(int hKey, int dwIndex, char *lpName, int *lpcbName, int lpRese
     return ERROR_NO_MORE_ITEMS;
 }
 
-/* SYSTEMTIME: year, month, day of week, day, hour, minute, second, milliseconds. All zero cancels. */
+/* SYSTEMTIME: year, month, day of week, day, hour, minute, second, milliseconds. NULL cancels. */
 int CeRunAppAtTime(const char *pwszAppName, const short *lpTime)
 {
     const char *file = file_path("COREDLL_RUNAPPAT", "/var/tmp/coredll-runappat.txt");
@@ -215,7 +215,7 @@ int CeRunAppAtTime(const char *pwszAppName, const short *lpTime)
     load(file);
     for (int i = count - 1; i >= 0; i--)
         if (!strncasecmp(lines[i], pwszAppName, k) && lines[i][k] == '\t') remove_line(i);
-    if (memcmp(lpTime, (short[8]){0}, 8 * sizeof(short))) {
+    if (lpTime) {
         line = malloc(k + 32);
         sprintf(line, "%s\t%04d-%02d-%02d %02d:%02d:%02d", pwszAppName, lpTime[0], lpTime[1], lpTime[3], lpTime[4],
                 lpTime[5], lpTime[6]);

@@ -20,6 +20,9 @@ Public Class RegistryTests
         Assert.True(Registry.SetString(HKCU, "Software\PS", "Name", "Value"))
         Assert.Equal("Value", Registry.GetString(HKCU, "Software\PS", "Name"))
         Assert.Equal("", Registry.GetString(HKCU, "Software\PS", "Missing"))
+        Assert.True(Registry.SetString(HKCU, "Software\PS", "Empty", ""))
+        Registry.SetString(HKCU, "Software\PS", "Town", "Łódź")
+        Assert.Equal("Łódź", Registry.GetString(HKCU, "Software\PS", "Town"))
 
         Assert.False(Registry.SetString(HKCU, "Software\Missing", "Name", "Value"))
         Assert.Null(Registry.GetString(HKCU, "Software\Missing", "Name"))
