@@ -464,7 +464,7 @@ Public Class Registry
     Public Function SetValueBinary(ByVal hKey As Integer, ByVal ValueName As String, ByVal Value() As Byte) As Boolean
 
         Try
-            Dim lResult As Object = RegSetValueExW(hKey, ValueName, 0, REG_BINARY, Value, Value.GetLength(0))
+            Dim lResult As Integer = RegSetValueExW(hKey, ValueName, 0, REG_BINARY, Value, Value.GetLength(0))
 
             If lResult <> 0 Then
                 MsgBox("Failed to set value key: " & lResult.ToString)
