@@ -90,14 +90,14 @@ Public Class Registry
     Public Shared Function SetString(ByVal RootKey As RootKey, ByVal SubKey As String, ByVal ValueName As String, ByVal Value As String) As Boolean
         ' Open the key at the ROOT specified.
         Dim hKeyResult As Integer = OpenKey(RootKey, SubKey)
-        Dim sReturn As Boolean
+        Dim bReturn As Boolean
 
         If hKeyResult <= 0 Then
         Else
-            sReturn = SetValueString(hKeyResult, ValueName, Value)
+            bReturn = SetValueString(hKeyResult, ValueName, Value)
 
             CloseKey(hKeyResult)
-            Return sReturn
+            Return bReturn
         End If
 
     End Function
@@ -113,9 +113,9 @@ Public Class Registry
 
         If hKeyResult <= 0 Then
         Else
-            Dim lDeleteReturnCode As Boolean = (RegDeleteValue(hKeyResult, ValueName) = 0)
+            Dim bDeleted As Boolean = (RegDeleteValue(hKeyResult, ValueName) = 0)
             CloseKey(hKeyResult)
-            Return lDeleteReturnCode
+            Return bDeleted
         End If
 
     End Function
