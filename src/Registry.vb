@@ -31,7 +31,7 @@ Public Class Registry
     Private Declare Function RegEnumValueW Lib "coredll.dll" (ByVal hKey As Integer, ByVal dwIndex As Integer, ByVal lpValueName As String, ByVal lpcbValueName As Integer, ByVal lpReserved As Integer, ByVal lpType As Integer, ByVal lpData As String, ByVal lpcbData As Integer) As Integer
 #End Region
 
-#Region "API Consants"
+#Region "API Constants"
 
     ' Registry value types
     Private Const REG_SZ = 1
